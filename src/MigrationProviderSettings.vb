@@ -1,0 +1,13 @@
+''' <summary>
+''' Holds strategies to configure source trogains strategies for migrations
+''' </summary>
+''' <remarks>The implementation is required to monitor the validity of the settings, and
+''' scrub invalid configurations.</remarks>
+Public Class MigrationProviderSettings
+
+    ''' <summary>
+    ''' Starts empty; one entry per remote server strategy.
+    ''' </summary>
+    Private Providers As New List(Of RemoteServerMigrationStrategy)
+
+End Class
