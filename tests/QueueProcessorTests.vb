@@ -32,12 +32,13 @@ Public Class QueueProcessorTests
             Dim Processor As MigrationQueueProcessor = Nothing
             Dim Op As MailboxMigrationOperation = StartProcessing(Postoffice, "secret", Processor)
 
-            TestRoot.WaitUntil(Function() Op.Status = MigrationStatus.Completed)
+            Dim Completed As String = Path.Combine(MigrationQueue.GetMigrationStatusDirectory(MigrationStatus.Completed).FullName, Op.Id & ".xml")
+            TestRoot.WaitUntil(Function() File.Exists(Completed))
+            Assert.Equal(MigrationStatus.Completed, Op.Status)
             Assert.Equal($"a1 LOGIN ""anna@{Postoffice}"" ""secret""", Imap.LastLogin)
             Assert.Equal(1.0, Op.Progress)
             Assert.Equal("IMAP", Op.StrategyName)
             Assert.False(Op.HasFailure)
-            Assert.True(File.Exists(Path.Combine(MigrationQueue.GetMigrationStatusDirectory(MigrationStatus.Completed).FullName, Op.Id & ".xml")))
             Assert.False(File.Exists(Path.Combine(MigrationQueue.GetMigrationStatusDirectory(MigrationStatus.InProgress).FullName, Op.Id & ".xml")))
         End Using
     End Sub
@@ -50,7 +51,7 @@ Public Class QueueProcessorTests
             Dim Processor As MigrationQueueProcessor = Nothing
             Dim Op As MailboxMigrationOperation = StartProcessing(Postoffice, "wrong", Processor)
 
-            TestRoot.WaitUntil(Function() Op.HasFailure)
+            TestRoot.WaitUntil(Function() Op.LastFailureTime <> Date.MinValue)
             Assert.Equal(MigrationStatus.InProgress, Op.Status)
             Assert.Equal("a1 NO [AUTHENTICATIONFAILED] Invalid credentials", Op.FailureMessage)
             Assert.True(Op.LastFailureTime > Date.Now.AddMinutes(-1))
@@ -75,7 +76,7 @@ Public Class QueueProcessorTests
         Dim Processor As MigrationQueueProcessor = Nothing
         Dim Op As MailboxMigrationOperation = StartProcessing(Postoffice, "secret", Processor)
 
-        TestRoot.WaitUntil(Function() Op.HasFailure)
+        TestRoot.WaitUntil(Function() Op.LastFailureTime <> Date.MinValue)
         Assert.Equal($"Could not connect to localhost:{Port}", Op.FailureMessage)
     End Sub
 
@@ -88,10 +89,9 @@ Public Class QueueProcessorTests
             Dim Op As MailboxMigrationOperation = StartProcessing(Postoffice, "secret", Processor)
             Processor.IncrementalRetryInterval = TimeSpan.FromSeconds(1)
 
-            TestRoot.WaitUntil(Function() Op.Attempts > 0)
+            TestRoot.WaitUntil(Function() Op.Progress = 1.0)
             Assert.Equal(MigrationStatus.InProgress, Op.Status)
             Assert.True(Op.LastAttemptTime > Date.Now.AddMinutes(-1))
-            Assert.Equal(1.0, Op.Progress)
 
             Processor.CommenceOperations()
             Threading.Thread.Sleep(300)
