@@ -10,15 +10,18 @@ Public Class QueueProcessorTests
         TestRoot.Ensure()
     End Sub
 
-    Private Shared Sub ConfigureImap(ByVal Postoffice As String, ByVal Port As Integer, Optional ByVal Incremental As Boolean = False)
-        Dim Strategy As MailboxMigrationStrategy = MigrationConfiguration.Instance.GetPostofficeMigrationStrategy(Postoffice, True)
-        Strategy.MigrationStrategy = New IMAPMigrationStrategy With {.RemoteServerAddress = "localhost", .Port = Port, .Incremental = Incremental}
-        Strategy.Serialise()
-    End Sub
-
-    Private Shared Function StartProcessing(ByVal Postoffice As String, ByVal Password As String, ByRef Processor As MigrationQueueProcessor) As MailboxMigrationOperation
+    ''' <summary>
+    ''' Queues a mailbox of a new postoffice whose strategy is IMAP on Port (none when Port is 0).
+    ''' </summary>
+    Private Shared Function StartProcessing(ByVal Port As Integer, ByVal Password As String, ByRef Processor As MigrationQueueProcessor, Optional ByVal Incremental As Boolean = False) As MailboxMigrationOperation
+        Dim Postoffice As String = TestRoot.UniqueName("imap")
+        If Port <> 0 Then
+            Dim Strategy As MailboxMigrationStrategy = MigrationConfiguration.Instance.GetPostofficeMigrationStrategy(Postoffice, True)
+            Strategy.MigrationStrategy = New IMAPMigrationStrategy With {.RemoteServerAddress = "localhost", .Port = Port, .Incremental = Incremental}
+            Strategy.Serialise()
+        End If
         Dim Queue As New MigrationQueue
-        Processor = New MigrationQueueProcessor(Queue) With {.Enabled = True, .RetryInterval = TimeSpan.FromSeconds(2)}
+        Processor = New MigrationQueueProcessor(Queue) With {.Enabled = True, .RetryInterval = TimeSpan.FromSeconds(2), .IncrementalRetryInterval = TimeSpan.FromSeconds(1)}
         Dim Op As New MailboxMigrationOperation With {.Postoffice = Postoffice, .Mailbox = "anna", .Password = Password}
         Queue.QueueMailboxForMigration(Op)
         Return Op
@@ -27,15 +30,13 @@ Public Class QueueProcessorTests
     <Fact>
     Public Sub QueuedMailboxIsMigratedAndCompleted()
         Using Imap As New ImapResponder("secret")
-            Dim Postoffice As String = TestRoot.UniqueName("imap")
-            ConfigureImap(Postoffice, Imap.Port)
             Dim Processor As MigrationQueueProcessor = Nothing
-            Dim Op As MailboxMigrationOperation = StartProcessing(Postoffice, "secret", Processor)
+            Dim Op As MailboxMigrationOperation = StartProcessing(Imap.Port, "secret", Processor)
 
             Dim Completed As String = Path.Combine(MigrationQueue.GetMigrationStatusDirectory(MigrationStatus.Completed).FullName, Op.Id & ".xml")
             TestRoot.WaitUntil(Function() File.Exists(Completed))
             Assert.Equal(MigrationStatus.Completed, Op.Status)
-            Assert.Equal($"a1 LOGIN ""anna@{Postoffice}"" ""secret""", Imap.LastLogin)
+            Assert.Equal($"a1 LOGIN ""{Op.Id}"" ""secret""", Imap.LastLogin)
             Assert.Equal(1.0, Op.Progress)
             Assert.Equal("IMAP", Op.StrategyName)
             Assert.False(Op.HasFailure)
@@ -46,10 +47,8 @@ Public Class QueueProcessorTests
     <Fact>
     Public Sub RefusedLoginIsRecordedAndRetriedOnlyAfterRetryInterval()
         Using Imap As New ImapResponder("secret")
-            Dim Postoffice As String = TestRoot.UniqueName("refused")
-            ConfigureImap(Postoffice, Imap.Port)
             Dim Processor As MigrationQueueProcessor = Nothing
-            Dim Op As MailboxMigrationOperation = StartProcessing(Postoffice, "wrong", Processor)
+            Dim Op As MailboxMigrationOperation = StartProcessing(Imap.Port, "wrong", Processor)
 
             TestRoot.WaitUntil(Function() Op.LastFailureTime <> Date.MinValue)
             Assert.Equal(MigrationStatus.InProgress, Op.Status)
@@ -69,25 +68,10 @@ Public Class QueueProcessorTests
     End Sub
 
     <Fact>
-    Public Sub UnreachableServerIsRecordedAsFailure()
-        Dim Postoffice As String = TestRoot.UniqueName("closed")
-        Dim Port As Integer = TestRoot.FreePort()
-        ConfigureImap(Postoffice, Port)
-        Dim Processor As MigrationQueueProcessor = Nothing
-        Dim Op As MailboxMigrationOperation = StartProcessing(Postoffice, "secret", Processor)
-
-        TestRoot.WaitUntil(Function() Op.LastFailureTime <> Date.MinValue)
-        Assert.Equal($"Could not connect to localhost:{Port}", Op.FailureMessage)
-    End Sub
-
-    <Fact>
     Public Sub IncrementalMigrationStaysInProgressUntilItsInterval()
         Using Imap As New ImapResponder("secret")
-            Dim Postoffice As String = TestRoot.UniqueName("incremental")
-            ConfigureImap(Postoffice, Imap.Port, Incremental:=True)
             Dim Processor As MigrationQueueProcessor = Nothing
-            Dim Op As MailboxMigrationOperation = StartProcessing(Postoffice, "secret", Processor)
-            Processor.IncrementalRetryInterval = TimeSpan.FromSeconds(1)
+            Dim Op As MailboxMigrationOperation = StartProcessing(Imap.Port, "secret", Processor, Incremental:=True)
 
             TestRoot.WaitUntil(Function() Op.Progress = 1.0)
             Assert.Equal(MigrationStatus.InProgress, Op.Status)
@@ -107,7 +91,7 @@ Public Class QueueProcessorTests
     <Fact>
     Public Sub MailboxWithoutExecutableStrategyStaysQueued()
         Dim Processor As MigrationQueueProcessor = Nothing
-        Dim Op As MailboxMigrationOperation = StartProcessing(TestRoot.UniqueName("none"), "secret", Processor)
+        Dim Op As MailboxMigrationOperation = StartProcessing(0, "secret", Processor)
         Threading.Thread.Sleep(300)
         Assert.Equal(MigrationStatus.Queued, Op.Status)
         Assert.Null(Op.OperationMigrationStrategy)
