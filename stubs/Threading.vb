@@ -31,7 +31,7 @@ Namespace PriraTo.Threading
         ''' </summary>
         Public Sub IncrementProgress(ByVal UserState As Object)
             Dim Done As Integer = System.Threading.Interlocked.Increment(_WorkDone)
-            If TotalWork > 0 Then ReportProgress(CInt(Math.Min(100, Done * 100 \ TotalWork)), UserState)
+            If TotalWork > 0 Then ReportProgress(Done * 100 \ TotalWork, UserState)
         End Sub
     End Class
 
@@ -49,7 +49,7 @@ Namespace PriraTo.Threading
         Private ReadOnly Running As New Dictionary(Of String, QueueProcessingWorker)
 
         Public Property Enabled As Boolean
-        Public Property ConcurrencyLimit As Integer = 1
+        Public Property ConcurrencyLimit As Integer
 
         Protected MustOverride Function GetNextOperation() As QueueProcessingWorker
 
