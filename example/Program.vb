@@ -41,7 +41,7 @@ Module Program
         Applied.WaitOne()
 
         Dim Operations = Postoffice.Mailboxes.Select(Function(m) Queue.FindMigrationOperation(Postoffice.Name, m.Name)).ToList()
-        While Operations.Any(Function(o) o.Status <> MigrationStatus.Completed AndAlso Not o.HasFailure)
+        While Operations.Any(Function(o) (o.Status <> MigrationStatus.Completed AndAlso Not o.HasFailure) OrElse Processor.IsProcessingOperation(o.Id))
             Thread.Sleep(100)
         End While
 
