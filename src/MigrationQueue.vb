@@ -214,8 +214,8 @@ Public Class MigrationQueue
         ' A progress of 1 means 100%.
         Operation.Progress = 1F
         SyncLock Mutex
-            _InProgressMigrations.Remove(Operation)
-            _CompletedMigrations.Add(Operation)
+            ' An operation cancelled meanwhile is no longer in progress and is not completed.
+            If _InProgressMigrations.Remove(Operation) Then _CompletedMigrations.Add(Operation)
         End SyncLock
     End Sub
 #End Region

@@ -133,14 +133,6 @@ Public Class MailboxFolderMigration
                                     sFileName = $"{Guid.NewGuid().ToString("N").ToUpper}.VCF"
                                 End If
 
-                                Try
-                                    ' The mapping links the server ItemId to the local file name.
-                                    ' Exceptions from AddItem are ignored, so the item is still
-                                    ' written.
-                                    Call oSynchronisation.AddItem(oBab.ItemId, sFileName)
-                                Catch ex As Exception
-                                End Try
-
                                 sData = sInfoPath & "\" & sFileName
 
                                 Try
@@ -161,6 +153,14 @@ Public Class MailboxFolderMigration
                                         w.WriteLine($"{DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff")}{vbTab}ImportCardDAVCollection::Failed to save: {sData}")
                                     End If
                                     Exit For
+                                End Try
+
+                                Try
+                                    ' The mapping links the server ItemId to the local file name.
+                                    ' Only a saved item is added, and exceptions from AddItem are
+                                    ' ignored.
+                                    Call oSynchronisation.AddItem(oBab.ItemId, sFileName)
+                                Catch ex As Exception
                                 End Try
 
                             End If
@@ -303,12 +303,6 @@ Public Class MailboxFolderMigration
                                 oBab.Data = Replace(oBab.Data, vbCr, vbLf)
                                 oBab.Data = Replace(oBab.Data, vbLf, vbCrLf)
 
-                                Try
-                                    Call oSynchronisation.AddItem(oBab.ItemId, itmfn)
-                                Catch ex As Exception
-
-                                End Try
-
                                 data = (sInfoPath & ("\" & itmfn))
 
                                 Try
@@ -328,6 +322,13 @@ Public Class MailboxFolderMigration
                                         w.WriteLine($"ImportCalDAVCollection::Failed to save: {data}|{ex.Message}")
                                     End If
                                     Exit For
+                                End Try
+
+                                ' Only a saved item is added to the mapping.
+                                Try
+                                    Call oSynchronisation.AddItem(oBab.ItemId, itmfn)
+                                Catch ex As Exception
+
                                 End Try
                             End If
                         Next

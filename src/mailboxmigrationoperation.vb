@@ -89,6 +89,7 @@ Public Class MailboxMigrationOperation
     Public Property Progress As Double
 
     <Browsable(False)>
+    <XmlIgnore>
     Public Property LastAttemptTime As DateTime
         Get
             ' This returns MinValue until an attempt has been recorded.
@@ -106,6 +107,31 @@ Public Class MailboxMigrationOperation
         Get
             Return (_Attempts)
         End Get
+    End Property
+
+    ''' <summary>
+    ''' The stored time and count are read back as they are, so reading a file counts no attempt.
+    ''' </summary>
+    <Browsable(False)>
+    <XmlElement("LastAttemptTime")>
+    Public Property LastAttemptTimeRaw As DateTime
+        Get
+            Return _LastAttemptTime
+        End Get
+        Set(value As DateTime)
+            _LastAttemptTime = value
+        End Set
+    End Property
+
+    <Browsable(False)>
+    <XmlElement("Attempts")>
+    Public Property AttemptsRaw As Integer
+        Get
+            Return _Attempts
+        End Get
+        Set(value As Integer)
+            _Attempts = value
+        End Set
     End Property
 
     Public ReadOnly Property TimeSinceLastAttempt As TimeSpan

@@ -97,6 +97,13 @@ Public Class DAVImportTests
             Assert.True(MailboxFolderMigration.ImportCardDAVCollection(Dav.Prefix & "dav/contacts/", "anna", "pw", "anna", Postoffice, Flags:=1))
             Assert.Equal({"b-2.VCF", "c.vcf"}, Directory.GetFiles(Contacts).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
 
+            Dav.Items("d.vcf") = "BEGIN:VCARD" & vbLf & "END:VCARD"
+            Directory.CreateDirectory(Path.Combine(Contacts, "d.vcf"))
+            Assert.False(MailboxFolderMigration.ImportCardDAVCollection(Dav.Prefix & "dav/contacts/", "anna", "pw", "anna", Postoffice, Flags:=1))
+            Directory.Delete(Path.Combine(Contacts, "d.vcf"))
+            Assert.True(MailboxFolderMigration.ImportCardDAVCollection(Dav.Prefix & "dav/contacts/", "anna", "pw", "anna", Postoffice, Flags:=1))
+            Assert.True(File.Exists(Path.Combine(Contacts, "d.vcf")))
+
             Log = New StringWriter
             Assert.False(MailboxFolderMigration.ImportCardDAVCollection(Dav.Prefix & "dav/contacts/a.vcf", "anna", "pw", "anna", Postoffice, w:=Log))
             Assert.Contains("ImportCardDAVCollection::davClient.discoverResource failed", Log.ToString())
@@ -121,6 +128,13 @@ Public Class DAVImportTests
             Dav.Items("ev2.ics") = "BEGIN:VCALENDAR" & vbLf & "END:VCALENDAR"
             Assert.True(MailboxFolderMigration.ImportCalDAVCollection(Dav.Prefix & "dav/calendar/", "anna", "pw", "anna", Postoffice, Flags:=1))
             Assert.Equal({"ev2.CAL"}, Directory.GetFiles(Calendar).Select(Function(f) Path.GetFileName(f)))
+
+            Dav.Items("ev3.ics") = "BEGIN:VCALENDAR" & vbLf & "END:VCALENDAR"
+            Directory.CreateDirectory(Path.Combine(Calendar, "ev3.CAL"))
+            Assert.False(MailboxFolderMigration.ImportCalDAVCollection(Dav.Prefix & "dav/calendar/", "anna", "pw", "anna", Postoffice, Flags:=1))
+            Directory.Delete(Path.Combine(Calendar, "ev3.CAL"))
+            Assert.True(MailboxFolderMigration.ImportCalDAVCollection(Dav.Prefix & "dav/calendar/", "anna", "pw", "anna", Postoffice, Flags:=1))
+            Assert.True(File.Exists(Path.Combine(Calendar, "ev3.CAL")))
         End Using
     End Sub
 End Class

@@ -40,6 +40,7 @@ Public Class QueueTests
         Reloaded.LoadFromStorage()
         Dim AnnaAgain As MailboxMigrationOperation = Reloaded.FindMigrationOperation(Postoffice, "anna")
         Assert.Equal(MigrationStatus.InProgress, AnnaAgain.Status)
+        Assert.Equal(0, AnnaAgain.Attempts)
         Assert.Equal("secret", AnnaAgain.Password)
         Assert.Equal("anna.login", AnnaAgain.Username)
         Assert.Equal("imap.example.org", AnnaAgain.OperationMigrationStrategy.RemoteServerAddress)
