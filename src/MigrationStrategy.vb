@@ -22,8 +22,7 @@ Public MustInherit Class MigrationStrategy
     ''' </summary>
     Public Function Clone() As MigrationStrategy
         Dim t As Type = Me.GetType()
-        Dim tt2 = t.Assembly.CreateInstance(t.FullName)
-        Dim c As MigrationStrategy = DirectCast(tt2, MigrationStrategy)
+        Dim c As MigrationStrategy = DirectCast(t.Assembly.CreateInstance(t.FullName), MigrationStrategy)
         CopyConfiguration(c)
         Return c
     End Function
@@ -65,8 +64,7 @@ Public MustInherit Class MigrationStrategy
     End Function
 
     Public Shared Function GetImplementations() As List(Of Type)
-        Dim L As List(Of Type) = GetType(MigrationStrategy).FindImplementingTypes(ExtensionsDirectory, True)
-        Return L
+        Return GetType(MigrationStrategy).FindImplementingTypes(ExtensionsDirectory, True)
     End Function
 
     ''' <summary>
@@ -74,8 +72,7 @@ Public MustInherit Class MigrationStrategy
     ''' </summary>
     Public Shared ReadOnly Property ExtensionsDirectory As System.IO.DirectoryInfo
         Get
-            Dim Info As New System.IO.DirectoryInfo(System.IO.Path.GetDirectoryName(GetType(MigrationStrategy).Assembly.Location))
-            Return Info
+            Return New System.IO.DirectoryInfo(System.IO.Path.GetDirectoryName(GetType(MigrationStrategy).Assembly.Location))
         End Get
     End Property
 End Class
