@@ -45,7 +45,7 @@ Public Class MigrationConfiguration
                     ' The key comes from the names inside the file. A Nothing result or a
                     ' duplicate key throws here and is skipped, so the first file loaded for a
                     ' key wins.
-                    Dim ObjectKey As String = CStr(GetCacheKey(DeserialisedObject.Postoffice, DeserialisedObject.Mailbox))
+                    Dim ObjectKey As String = GetCacheKey(DeserialisedObject.Postoffice, DeserialisedObject.Mailbox)
                     MigrationStrategiesCache.Add(ObjectKey, DeserialisedObject)
                 Catch ex As Exception
                     ' Corrupt operation
@@ -59,7 +59,7 @@ Public Class MigrationConfiguration
     End Sub
 
     Private Function GetCacheKey(Optional ByVal PostofficeName As String = "$any",
-                                 Optional ByVal MailboxName As String = "") As Object
+                                 Optional ByVal MailboxName As String = "") As String
         ' The key matches the serialisation file name without ".xml", e.g. "user1@sales".
         Return String.Format(IIf(String.IsNullOrEmpty(MailboxName), "{0}", "{1}@{0}"), PostofficeName, MailboxName)
     End Function
@@ -72,13 +72,13 @@ Public Class MigrationConfiguration
     Private Function GetMigrationStrategy(Optional ByVal PostofficeName As String = "$any",
                                           Optional ByVal MailboxName As String = "",
                                           Optional ByVal Create As Boolean = False) As MailboxMigrationStrategy
-        Dim CacheKey As String = CStr(GetCacheKey(PostofficeName, MailboxName))
+        Dim CacheKey As String = GetCacheKey(PostofficeName, MailboxName)
         Dim ReturnValue As MailboxMigrationStrategy = Nothing
 
         ' Only the cache is consulted here. The full load happens only through
         ' MigrationStrategies.
         If Me.MigrationStrategiesCache.ContainsKey(CacheKey) Then
-            ReturnValue = CType(Me.MigrationStrategiesCache(CacheKey), MailboxMigrationStrategy)
+            ReturnValue = Me.MigrationStrategiesCache(CacheKey)
         Else
             ' Load this from the file system (if present)
             ReturnValue = MailboxMigrationStrategy.GetConfiguration(PostofficeName, MailboxName)
@@ -113,7 +113,7 @@ Public Class MigrationConfiguration
                 ' The key is taken from the returned object, so an inherited strategy is
                 ' cached under its own scope. A mailbox with no strategy of its own misses the
                 ' cache and is looked up on disk again on each call.
-                CacheKey = CStr(GetCacheKey(ReturnValue.Postoffice, ReturnValue.Mailbox))
+                CacheKey = GetCacheKey(ReturnValue.Postoffice, ReturnValue.Mailbox)
                 If Not Me.MigrationStrategiesCache.ContainsKey(CacheKey) Then
                     LogEvent("MigrationStrategiesCache.Add migration strategy key (" & CacheKey & ")")
                     Me.MigrationStrategiesCache.Add(CacheKey, ReturnValue)
@@ -144,7 +144,7 @@ Public Class MigrationConfiguration
     End Property
 
     Public Sub RemoveMigrationStrategy(ByVal Strategy As MailboxMigrationStrategy)
-        Dim CacheKey As String = CStr(GetCacheKey(Strategy.Postoffice, Strategy.Mailbox))
+        Dim CacheKey As String = GetCacheKey(Strategy.Postoffice, Strategy.Mailbox)
         If Me.MigrationStrategiesCache.ContainsKey(CacheKey) Then
             Me.MigrationStrategiesCache.Remove(CacheKey)
         End If
