@@ -1,5 +1,5 @@
 ''' <summary>
-''' Holds strategies to configure source trogains strategies for migrations
+''' Holds the strategies that configure the source providers for migrations
 ''' </summary>
 ''' <remarks>The implementation is required to monitor the validity of the settings, and
 ''' scrub invalid configurations.</remarks>
