@@ -48,22 +48,22 @@ Public Class ApplyMigrationModelWorker
                 For Each Mailbox In Postoffice.Mailboxes
 
                     If CancellationPending Then Exit For
-                    Dim MailBox1 = New CylaTia.Administration.Mailbox()
+                    Dim mbx = New CylaTia.Administration.Mailbox()
 
                     Try
-                        MailBox1.MailboxName = Mailbox.Name
-                        MailBox1.Postoffice = Postoffice.Name
+                        mbx.MailboxName = Mailbox.Name
+                        mbx.Postoffice = Postoffice.Name
                         If Mailbox.MailboxEnabled Then
-                            MailBox1.Status = 1
+                            mbx.Status = 1
                         Else
-                            MailBox1.Status = 0
+                            mbx.Status = 0
                         End If
-                        MailBox1.RedirectAddress = Mailbox.RedirectionAddress
-                        MailBox1.RedirectStatus = Mailbox.RedirectStatus
-                        MailBox1.Limit = Mailbox.DiskQuota
-                        MailBox1.AddMailbox()
+                        mbx.RedirectAddress = Mailbox.RedirectionAddress
+                        mbx.RedirectStatus = Mailbox.RedirectStatus
+                        mbx.Limit = Mailbox.DiskQuota
+                        mbx.AddMailbox()
                     Finally
-                        If MailBox1 IsNot Nothing Then MailBox1.Dispose()
+                        If mbx IsNot Nothing Then mbx.Dispose()
                     End Try
 
 

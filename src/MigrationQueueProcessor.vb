@@ -94,14 +94,14 @@ Public Class MigrationQueueProcessor
                 ' list keyed by Id, so the same operation is not started twice. Only the keys
                 ' are used.
                 Dim OpsWeAreRunningSoDoNotAddMoreOfThese = GetOperationsInProgressWhichDoNotSupportCancellation()
-                Dim O As New Dictionary(Of String, Object)
+                Dim OperationsToIgnore As New Dictionary(Of String, Object)
                 If OpsWeAreRunningSoDoNotAddMoreOfThese IsNot Nothing Then
                     For Each key In OpsWeAreRunningSoDoNotAddMoreOfThese.Keys
-                        O.Add(key, Nothing)
+                        OperationsToIgnore.Add(key, Nothing)
                     Next
                 End If
                 LogActivity("GetNextOperation::CommenceNextQueuedMigration")
-                NextMailbox = Queue.CommenceNextQueuedMigration(True, Me.RetryInterval, O)
+                NextMailbox = Queue.CommenceNextQueuedMigration(True, Me.RetryInterval, OperationsToIgnore)
                 If NextMailbox IsNot Nothing Then
                     LogActivity("GetNextOperation::NextOperation:" & NextMailbox.Mailbox & "@" & NextMailbox.Postoffice)
                     If NextMailbox.OperationMigrationStrategy Is Nothing Then
@@ -114,8 +114,7 @@ Public Class MigrationQueueProcessor
                         Try
                             ' assign the selected strategy to the operation - so that when the queue is serialised, we have some persistence as to the type of migration we are performing
                             ' (admin could change the strategy via the backend at ANY time)
-                            Dim OpStrategy As IMAPMigrationStrategy = TryCast(Strategy, IMAPMigrationStrategy)
-                            NextMailbox.OperationMigrationStrategy = OpStrategy
+                            NextMailbox.OperationMigrationStrategy = TryCast(Strategy, IMAPMigrationStrategy)
                         Catch ex As Exception
                             ' ignore this error; the strategy is NOT restartable then, so there's no need to assign it here
                         End Try
