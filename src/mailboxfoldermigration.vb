@@ -105,17 +105,17 @@ Public Class MailboxFolderMigration
                             oSynchronisation.LoadItems(sPostoffice, sMailbox, sFolderName)
                         End If
 
-                        For Each oBab As DAVItem In babContainer.Items
+                        For Each oItem As DAVItem In babContainer.Items
 
-                            If Not oSynchronisation.ClientItemExists(oBab.ItemId) Then
+                            If Not oSynchronisation.ClientItemExists(oItem.ItemId) Then
 
-                                Dim sData As String
+                                Dim sFilePath As String
                                 Dim sFileName As String
 
                                 ' Example: ItemId "ab:12.eml" becomes "ab:12", then "ab:12.VCF",
                                 ' then "ab-12.VCF". An existing ".vcf" ending is kept in any
                                 ' letter case.
-                                sFileName = oBab.ItemId
+                                sFileName = oItem.ItemId
 
                                 If sFileName.ToLower.EndsWith(".eml") Or sFileName.ToLower.EndsWith(".mai") Then
                                     sFileName = sFileName.Remove(sFileName.Length - 4)
@@ -133,24 +133,24 @@ Public Class MailboxFolderMigration
                                     sFileName = $"{Guid.NewGuid().ToString("N").ToUpper}.VCF"
                                 End If
 
-                                sData = sInfoPath & "\" & sFileName
+                                sFilePath = sInfoPath & "\" & sFileName
 
                                 Try
                                     ' The order matters. CRLF becomes LF first, so the final
                                     ' LF-to-CRLF step cannot produce CRCRLF. For example,
                                     ' "A\rB\nC\r\n" becomes "A\r\nB\r\nC\r\n".
-                                    oBab.Data = Replace(oBab.Data, vbCrLf, vbLf)
-                                    oBab.Data = Replace(oBab.Data, vbCr, vbLf)
-                                    oBab.Data = Replace(oBab.Data, vbLf, vbCrLf)
+                                    oItem.Data = Replace(oItem.Data, vbCrLf, vbLf)
+                                    oItem.Data = Replace(oItem.Data, vbCr, vbLf)
+                                    oItem.Data = Replace(oItem.Data, vbLf, vbCrLf)
 
                                     ' WriteAllText overwrites any existing file of the same name.
-                                    System.IO.File.WriteAllText(sData, oBab.Data)
+                                    System.IO.File.WriteAllText(sFilePath, oItem.Data)
                                 Catch ex As Exception
                                     ' The first failed save stops the remaining items and makes
                                     ' the function return False.
                                     result = DAVResult.Failed
                                     If Not w Is Nothing Then
-                                        w.WriteLine($"{DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff")}{vbTab}ImportCardDAVCollection::Failed to save: {sData}")
+                                        w.WriteLine($"{DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff")}{vbTab}ImportCardDAVCollection::Failed to save: {sFilePath}")
                                     End If
                                     Exit For
                                 End Try
@@ -159,7 +159,7 @@ Public Class MailboxFolderMigration
                                     ' The mapping links the server ItemId to the local file name.
                                     ' Only a saved item is added, and exceptions from AddItem are
                                     ' ignored.
-                                    Call oSynchronisation.AddItem(oBab.ItemId, sFileName)
+                                    Call oSynchronisation.AddItem(oItem.ItemId, sFileName)
                                 Catch ex As Exception
                                 End Try
 
@@ -273,60 +273,60 @@ Public Class MailboxFolderMigration
                             oSynchronisation.LoadItems(sPostoffice, sMailbox, sFolderName)
                         End If
 
-                        For Each oBab As DAVItem In calContainer.Items
-                            If Not oSynchronisation.ClientItemExists(oBab.ItemId) Then
+                        For Each oItem As DAVItem In calContainer.Items
+                            If Not oSynchronisation.ClientItemExists(oItem.ItemId) Then
 
-                                Dim data As String
-                                Dim itmfn As String = oBab.ItemId
+                                Dim filePath As String
+                                Dim itemFileName As String = oItem.ItemId
 
                                 ' Example: "ev:1.ics" becomes "ev:1", then "ev:1.CAL", then
                                 ' "ev-1.CAL".
-                                If itmfn.ToLower.EndsWith(".eml") Or itmfn.ToLower.EndsWith(".mai") Or itmfn.ToLower.EndsWith(".ics") Then
-                                    itmfn = itmfn.Remove(itmfn.Length - 4)
+                                If itemFileName.ToLower.EndsWith(".eml") Or itemFileName.ToLower.EndsWith(".mai") Or itemFileName.ToLower.EndsWith(".ics") Then
+                                    itemFileName = itemFileName.Remove(itemFileName.Length - 4)
                                 End If
 
-                                If Not itmfn.ToLower.EndsWith(".cal") Then
-                                    itmfn = (itmfn + ".CAL")
+                                If Not itemFileName.ToLower.EndsWith(".cal") Then
+                                    itemFileName = (itemFileName + ".CAL")
                                 End If
 
                                 'Replace the invalid filename char ':'
-                                itmfn = itmfn.Replace(":", "-")
+                                itemFileName = itemFileName.Replace(":", "-")
 
                                 ' Over-long or invalid names become 32 hex digits plus ".CAL".
-                                If itmfn.Length >= 64 OrElse itmfn.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0 Then
-                                    itmfn = $"{Guid.NewGuid().ToString("N").ToUpper}.CAL"
+                                If itemFileName.Length >= 64 OrElse itemFileName.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0 Then
+                                    itemFileName = $"{Guid.NewGuid().ToString("N").ToUpper}.CAL"
                                 End If
 
                                 ' Line endings are normalised to CRLF in the same order as for
                                 ' contacts, and before the mapping entry is added.
-                                oBab.Data = Replace(oBab.Data, vbCrLf, vbLf)
-                                oBab.Data = Replace(oBab.Data, vbCr, vbLf)
-                                oBab.Data = Replace(oBab.Data, vbLf, vbCrLf)
+                                oItem.Data = Replace(oItem.Data, vbCrLf, vbLf)
+                                oItem.Data = Replace(oItem.Data, vbCr, vbLf)
+                                oItem.Data = Replace(oItem.Data, vbLf, vbCrLf)
 
-                                data = (sInfoPath & ("\" & itmfn))
+                                filePath = (sInfoPath & ("\" & itemFileName))
 
                                 Try
-                                    System.IO.File.WriteAllText(data, oBab.Data)
+                                    System.IO.File.WriteAllText(filePath, oItem.Data)
                                     ' Only a successful write counts toward deleting _index.xml
                                     ' below.
                                     bHasItem = True
                                 Catch pex As PathTooLongException
                                     result = DAVResult.Failed
                                     If Not w Is Nothing Then
-                                        w.WriteLine($"ImportCalDAVCollection::Failed to save: {data}|{pex.Message}")
+                                        w.WriteLine($"ImportCalDAVCollection::Failed to save: {filePath}|{pex.Message}")
                                     End If
                                     Exit For
                                 Catch ex As Exception
                                     result = DAVResult.Failed
                                     If Not w Is Nothing Then
-                                        w.WriteLine($"ImportCalDAVCollection::Failed to save: {data}|{ex.Message}")
+                                        w.WriteLine($"ImportCalDAVCollection::Failed to save: {filePath}|{ex.Message}")
                                     End If
                                     Exit For
                                 End Try
 
                                 ' Only a saved item is added to the mapping.
                                 Try
-                                    Call oSynchronisation.AddItem(oBab.ItemId, itmfn)
+                                    Call oSynchronisation.AddItem(oItem.ItemId, itemFileName)
                                 Catch ex As Exception
 
                                 End Try
