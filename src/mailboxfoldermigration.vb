@@ -66,7 +66,7 @@ Public Class MailboxFolderMigration
                 oDavClient.bLog = Not w Is Nothing
 
                 babContainer = New DAVContainer
-                '#10. Discover an existing address book collection.(DiscoverResource)
+                ' Discover an existing address book collection.(DiscoverResource)
                 result = DAVResult.OK
                 result = oDavClient.discoverResource(babContainer, DAVContainerType.Collection, uri.Path)
 
@@ -79,7 +79,7 @@ Public Class MailboxFolderMigration
                 End If
 
                 If result = DAVResult.OK Then
-                    '#12. Retrieve a list of all items and additionally the contents (VCF) of these contacts from the collection. (GetContactItems)
+                    ' Retrieve a list of all items and additionally the contents (VCF) of these contacts from the collection. (GetContactItems)
                     result = oDavClient.getContactItems(babContainer, Nothing, True, 50)
 
                     If result = DAVResult.OK Then
